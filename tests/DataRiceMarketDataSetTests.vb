@@ -120,17 +120,20 @@ Public Class DataRiceMarketDataSetTests
         End Try
     End Sub
 
+    Private Shared Function ThroughXmlSerializer(Of T)(ByVal value As T) As T
+        Dim serializer As New XmlSerializer(GetType(T))
+        Dim writer As New StringWriter()
+        serializer.Serialize(writer, value)
+        Return CType(serializer.Deserialize(New StringReader(writer.ToString())), T)
+    End Function
+
     <Theory>
     <InlineData(SchemaSerializationMode.IncludeSchema)>
     <InlineData(SchemaSerializationMode.ExcludeSchema)>
     Public Sub PassesThroughXmlSerializer(ByVal mode As SchemaSerializationMode)
         Dim ds = Filled()
         ds.SchemaSerializationMode = mode
-        Dim serializer As New XmlSerializer(GetType(DataRiceMarketDataSet))
-        Dim writer As New StringWriter()
-        serializer.Serialize(writer, ds)
-        Dim back = CType(serializer.Deserialize(New StringReader(writer.ToString())), DataRiceMarketDataSet)
-        AssertRice(back.DRice)
+        AssertRice(ThroughXmlSerializer(ds).DRice)
     End Sub
 
     <Fact>
@@ -138,10 +141,7 @@ Public Class DataRiceMarketDataSetTests
         Dim table As New DataRiceMarketDataSet.DRiceDataTable()
         table.AddDRiceRow("R1", "Jasmine", "kg")
         table.AddDRiceRow("R2", "Basmati", "bag")
-        Dim serializer As New XmlSerializer(GetType(DataRiceMarketDataSet.DRiceDataTable))
-        Dim writer As New StringWriter()
-        serializer.Serialize(writer, table)
-        AssertRice(CType(serializer.Deserialize(New StringReader(writer.ToString())), DataRiceMarketDataSet.DRiceDataTable))
+        AssertRice(ThroughXmlSerializer(table))
     End Sub
 
     <Fact>
